@@ -85,6 +85,22 @@ Public Class MemMap
 
     Private Declare Sub Sleep Lib "kernel32" (ByVal dwMilliseconds As Long)
 
+    Public Sub New(ByVal name As String, ByVal size As Integer)
+        mapName = name
+        mapSize = size
+        PID = System.Diagnostics.Process.GetCurrentProcess.Id
+        mapHandle = CreateFileMapping(-1, System.IntPtr.Zero, PAGE_READWRITE, 0, size, name)
+        If mapHandle = 0 Then
+            Throw New Exception("CreateFileMapping fail:" + GetLastError.ToString)
+        End If
+        IsNew = GetLastError() <> ERROR_ALREADY_EXISTS
+        mapAddress = MapViewOfFile(mapHandle, FILE_MAP_WRITE, 0, 0, size)
+        If mapAddress = 0 Then
+            Throw New Exception("MapViewOfFile fail:" + GetLastError.ToString)
+        End If
+        mapPointer = New IntPtr(mapAddress)
+    End Sub
+
     ''' <summary>
     ''' Safe to call more than once, because the closed flag skips a second unmap and handle
     ''' close.
