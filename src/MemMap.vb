@@ -217,11 +217,11 @@ Public Class MemMap
     End Sub
 
     ''' <summary>
-    ''' size is a character count, not bytes. On Windows the Auto variant reads UTF-16, matching
+    ''' size is a character count, not bytes. It reads UTF-16 on every platform, matching
     ''' writeString.
     ''' </summary>
     Public Function readString(ByVal offset As Integer, ByVal size As Integer) As String
-        Return Marshal.PtrToStringAuto(New System.IntPtr(mapAddress + offset), size)
+        Return Marshal.PtrToStringUni(New System.IntPtr(mapAddress + offset), size)
     End Function
 
     ''' <summary>
@@ -230,7 +230,7 @@ Public Class MemMap
     Public Function readStringAuto(ByVal offset As Integer) As String
         Dim size As Integer
         size = readInt32(offset)
-        Return Marshal.PtrToStringAuto(New System.IntPtr(mapAddress + offset + 4), size)
+        Return Marshal.PtrToStringUni(New System.IntPtr(mapAddress + offset + 4), size)
     End Function
 
     ''' <summary>
@@ -245,7 +245,7 @@ Public Class MemMap
     ''' </summary>
     Public Function readIntArray(ByVal offset As Integer, ByVal size As Integer) As Integer()
         Dim intArray As Integer()
-        ReDim intArray(size)
+        ReDim intArray(size - 1)
         Marshal.Copy(New System.IntPtr(mapAddress + offset), intArray, 0, size)
         Return intArray
     End Function

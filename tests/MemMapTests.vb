@@ -55,4 +55,28 @@ Public Class MemMapTests
         Assert.True(again.IsNew)
         again.close()
     End Sub
+
+    <Fact>
+    Public Sub StringsComeBackAsWritten()
+        Dim map As New MemMap("test-strings", 4096)
+        Try
+            map.writeString(0, "héllo wörld ✓")
+            Assert.Equal("héllo wörld ✓", map.readString(0, 13))
+            map.writeStringAuto(100, "héllo")
+            Assert.Equal("héllo", map.readStringAuto(100))
+        Finally
+            map.close()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub IntArraysComeBackAsWritten()
+        Dim map As New MemMap("test-arrays", 4096)
+        Try
+            map.writeIntArray(0, {1, 2, 3})
+            Assert.Equal({1, 2, 3}, map.readIntArray(0, 3))
+        Finally
+            map.close()
+        End Try
+    End Sub
 End Class
