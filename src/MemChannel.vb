@@ -66,7 +66,7 @@ Public Class MemChannel
             Throw New Exception("CrateEvent fail:" + GetLastError.ToString)
         End If
 
-        chaMap = New MemMap("FMCHA" + name, size)
+        chaMap = New MemMap("FMCHA" + name, chaSize)
         ' Only the lock is taken here, not the header snapshot, because a new map's header has
         ' not been laid out yet.
         Lock(False)
@@ -77,7 +77,7 @@ Public Class MemChannel
             chaMap.writeInt32(NUM_MSG, 0)
             chaMap.writeInt32(ADDR_FIRST, END_BLOCK)
             chaMap.writeInt32(ADDR_FREE, END_BLOCK)
-            chaMap.writeInt32(MAP_SIZE, size)
+            chaMap.writeInt32(MAP_SIZE, chaSize)
             chaMap.writeInt32(P_COUNT, 1)
             chid = 1
         Else

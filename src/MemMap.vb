@@ -83,7 +83,7 @@ Public Class MemMap
 
     Private Declare Function InterlockedCompareExchange Lib "kernel32" (ByVal Target As Integer, ByVal Value As Integer, ByVal Comperand As Integer) As Integer
 
-    Private Declare Sub Sleep Lib "kernel32" (ByVal dwMilliseconds As Long)
+    Private Declare Sub Sleep Lib "kernel32" (ByVal dwMilliseconds As Integer)
 
     Public Sub New(ByVal name As String, ByVal size As Integer)
         mapName = name

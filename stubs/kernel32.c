@@ -193,7 +193,7 @@ int InterlockedCompareExchange(int target, int value, int comperand) {
     return __sync_val_compare_and_swap((volatile int *)(uintptr_t)(unsigned)target, comperand, value);
 }
 
-void Sleep(int64_t milliseconds) {
+void Sleep(unsigned milliseconds) {
     if (milliseconds == 0) {
         sched_yield();
         return;

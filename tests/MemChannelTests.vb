@@ -34,18 +34,22 @@ Public Class MemChannelTests
         End Try
     End Sub
 
-    <Fact>
-    Public Sub ARecordThatWrapsIsReadBackWhole()
-        Dim channel As New MemChannel("test-wrap", 128)
+    <Theory>
+    <InlineData(128)>
+    <InlineData(130)>
+    Public Sub ARecordThatWrapsIsReadBackWholeByAJoiner(ByVal size As Integer)
+        Dim sender As New MemChannel("test-wrap" + size.ToString, size)
+        Dim receiver As New MemChannel("test-wrap" + size.ToString, size)
         Try
-            channel.putMsg(New String("a"c, 20))
-            channel.putMsg(New String("b"c, 20))
-            Assert.Equal(New String("a"c, 20), channel.getMsg())
-            channel.putMsg("0123456789")
-            Assert.Equal(New String("b"c, 20), channel.getMsg())
-            Assert.Equal("0123456789", channel.getMsg())
+            sender.putMsg(New String("a"c, 20))
+            sender.putMsg(New String("b"c, 20))
+            Assert.Equal(New String("a"c, 20), receiver.getMsg())
+            sender.putMsg("0123456789")
+            Assert.Equal(New String("b"c, 20), receiver.getMsg())
+            Assert.Equal("0123456789", receiver.getMsg())
         Finally
-            channel.close()
+            sender.close()
+            receiver.close()
         End Try
     End Sub
 
