@@ -55,7 +55,6 @@ Public Class MemChannel
     Private Const SLEEPWAIT As Integer = 10
 
     Public Sub New(ByVal name As String, ByVal size As Integer)
-        Dim err As Integer
         chaSize = size + size Mod 4
 
         chaName = name

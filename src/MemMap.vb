@@ -122,7 +122,6 @@ Public Class MemMap
     Public Sub interLock(ByVal offset As Integer)
         Dim slept As Integer
         Dim old As Integer
-        Dim ex As Exception
         While True
             ' The compare-exchange returns the previous value, and 0 means this call took the
             ' lock.
@@ -139,7 +138,7 @@ Public Class MemMap
                 slept = 0
                 Try
                     old = System.Diagnostics.Process.GetProcessById(old).Id
-                Catch ex
+                Catch
                     interUnlock(offset)
                 End Try
             End If
