@@ -257,7 +257,7 @@ Public Class MemChannel
     ''' </summary>
     Public Function getMsg() As String
         Dim sizemsg As Integer
-        Dim temp1 As String
+        Dim firstPart As String
         waitForMsg()
         ' The header Int32 must fit before chaSize.
         If tempAddrFirst < END_BLOCK Or tempAddrFirst > chaSize - 4 Then
@@ -278,12 +278,12 @@ Public Class MemChannel
         ' payload 20, freeEnd 14, 7 characters are read, then 3 are read at 24, and first ends
         ' at 30.
         If sizemsg > freeEnd Then
-            temp1 = chaMap.readString(tempAddrFirst, CInt(freeEnd / 2))
+            firstPart = chaMap.readString(tempAddrFirst, CInt(freeEnd / 2))
             tempAddrFirst = END_BLOCK
             sizemsg -= freeEnd
         End If
-        Dim temp2 As String
-        temp2 = chaMap.readString(tempAddrFirst, CInt(sizemsg / 2))
+        Dim lastPart As String
+        lastPart = chaMap.readString(tempAddrFirst, CInt(sizemsg / 2))
         tempAddrFirst += sizemsg
         tempNumMsg -= 1
         ' An emptied ring restarts both offsets at END_BLOCK, so later writes begin from a
@@ -296,8 +296,8 @@ Public Class MemChannel
             If chaSize - tempAddrFirst < 8 Then tempAddrFirst = END_BLOCK
         End If
         Unlock(True)
-        If temp1 Is Nothing Then Return temp2
-        Return temp1 + temp2
+        If firstPart Is Nothing Then Return lastPart
+        Return firstPart + lastPart
     End Function
 
     Private Sub testChain()
